@@ -65,8 +65,9 @@ Public Class IISExpressService
     Protected Overrides Sub OnStart(ByVal args() As String)
         Dim config As String
         processid = 0
-        ' BaseDirectory ends with a separator, so the file name is appended directly.
-        config = AppDomain.CurrentDomain.BaseDirectory & "IISExpress.config"
+        ' BaseDirectory may or may not end with a separator (under mono-service it does not), so the
+        ' file name is joined with Path.Combine.
+        config = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "IISExpress.config")
         ' start the service code
         Dim expresspath As String
         Dim cmd As String
