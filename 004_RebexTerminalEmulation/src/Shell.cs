@@ -279,7 +279,7 @@ namespace Rebex.TerminalEmulation
 				else //if echo
 				{
 					// echo magic:$code before print
-					_prepend = "echo " + _magic + ":$" + codeVariable + " ; ";
+					_prepend = "echo " + magicTag + ":$" + codeVariable + " ; ";
 				}
 
 			}
