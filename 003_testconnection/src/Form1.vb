@@ -295,6 +295,12 @@ Public Class Form1
 
     Private Sub LinkLabel1_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles LinkLabel1.LinkClicked
 
+        ' Mono 6.6 and later no longer hand an address to the desktop's opener ("Cannot find the
+        ' specified file"), so on Unix the address goes to xdg-open itself.
+        If Environment.OSVersion.Platform = PlatformID.Unix Then
+            Process.Start("xdg-open", "http://www.support.example/kb/knowledgebase.aspx")
+            Return
+        End If
         Process.Start("http://www.support.example/kb/knowledgebase.aspx")
 
     End Sub
