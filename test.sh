@@ -5,7 +5,7 @@
 set -eu
 cd "$(dirname "$0")"
 missing=()
-for package in mono-complete xvfb xauth; do
+for package in mono-complete xvfb xauth snmpd openssh-server; do
     dpkg -s "$package" > /dev/null 2>&1 || missing+=("$package")
 done
 if [ ${#missing[@]} -gt 0 ]; then
@@ -14,4 +14,6 @@ if [ ${#missing[@]} -gt 0 ]; then
 fi
 export MONO_IOMAP=all
 dotnet build tools.sln
+bash 002_Devicetester/tests/services.sh start
+trap 'bash 002_Devicetester/tests/services.sh stop' EXIT
 xvfb-run -a dotnet test tools.sln --no-build
