@@ -210,18 +210,11 @@ namespace System.Management
         public ManagementBaseObject InvokeMethod(string methodName, ManagementBaseObject inParameters, InvokeMethodOptions options)
         {
             CheckMethod(methodName);
-            RegistryKey hive;
-            switch (unchecked((uint)Convert.ToInt64(inParameters["hDefKey"])))
-            {
-                case 0x80000000: hive = Registry.ClassesRoot; break;
-                case 0x80000001: hive = Registry.CurrentUser; break;
-                case 0x80000002: hive = Registry.LocalMachine; break;
-                case 0x80000003: hive = Registry.Users; break;
-                case 0x80000005: hive = Registry.CurrentConfig; break;
-                default: throw new ManagementException("Invalid parameter ");
-            }
+            // hDefKey 0x80000002 (HKEY_LOCAL_MACHINE), the only hive the program asks for.
+            if (unchecked((uint)Convert.ToInt64(inParameters["hDefKey"])) != 0x80000002)
+                throw new ManagementException("Invalid parameter ");
             string value = null;
-            using (var key = hive.OpenSubKey((string)inParameters["sSubKeyName"] ?? ""))
+            using (var key = Registry.LocalMachine.OpenSubKey((string)inParameters["sSubKeyName"] ?? ""))
                 if (key != null)
                 {
                     // Value names are not case-sensitive in Windows' registry, but are in Mono's.
