@@ -63,6 +63,10 @@ Public Class DevicetesterTests
             OnForm(Sub(f)
                        AddHandler f.lblstatus.TextChanged, Sub() statuses.Add(f.lblstatus.Text)
                        lines = Scan(f, "127.0.0.1", "public", SshUser, SshPassword)
+                       ' Each scan gives its web response back, so the same host's page comes again at once.
+                       For again = 2 To 3
+                           Assert.Contains("HTTP title: Device page", Scan(f, "127.0.0.1", "public", SshUser, SshPassword))
+                       Next
                    End Sub)
         End Using
         AssertInOrder(lines, "Scan of 127.0.0.1",
