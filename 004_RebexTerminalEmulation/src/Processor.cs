@@ -19,8 +19,9 @@ namespace Rebex.TerminalEmulation
 		}
 
 		/// <summary>
-		/// Writes the data: printable characters at the cursor, CR, LF, backspaces and cursor
-		/// moves; other escape sequences and control characters are dropped.
+		/// Writes the data: printable characters at the cursor, CR, LF, tabs (to the next column that
+		/// is a multiple of 8, or the last column), backspaces and cursor moves; other escape
+		/// sequences and control characters are dropped.
 		/// </summary>
 		public void Write(StringBuilder data)
 		{
@@ -47,6 +48,9 @@ namespace Rebex.TerminalEmulation
 						if (_options.ImplicitCarriageReturnInLinefeed)
 							MoveTo(0, _console.CursorTop);
 						_console.LineFeed();
+						break;
+					case '\t':
+						MoveTo(Math.Min(_console.Width - 1, (_console.CursorLeft / 8 + 1) * 8), _console.CursorTop);
 						break;
 					case '\b':
 						Backspace();

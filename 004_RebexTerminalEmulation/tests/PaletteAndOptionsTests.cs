@@ -7,7 +7,6 @@ namespace Rebex.TerminalEmulation.Tests
 {
 	public class PaletteAndOptionsTests
 	{
-		// job 17
 		[Fact]
 		public void Palette_ReadOnlyAndEditable()
 		{
@@ -30,7 +29,6 @@ namespace Rebex.TerminalEmulation.Tests
 			Assert.Throws<ArgumentOutOfRangeException>(() => TerminalPalette.Dos.SetColor(256, Color.Red));
 		}
 
-		// job 18
 		[Fact]
 		public void Options_DefaultsAndClone()
 		{

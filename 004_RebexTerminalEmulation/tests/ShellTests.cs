@@ -8,7 +8,7 @@ namespace Rebex.TerminalEmulation.Tests
 {
 	public class ShellTests
 	{
-		// job 12: a local login sh, as the example runs it
+		// a local login sh, as the example runs it
 		[Fact]
 		public void WellKnownShell_RunsCommandsInLocalShell()
 		{
@@ -134,7 +134,6 @@ namespace Rebex.TerminalEmulation.Tests
 				ch.Queue(line + "\r\n(sw1)$ ");
 		}
 
-		// job 13
 		[Theory]
 		[InlineData("(sw1)$ ")]
 		[InlineData("string:(sw1)$ ")]
@@ -168,7 +167,6 @@ namespace Rebex.TerminalEmulation.Tests
 			Assert.Equal("OK\n", sh.ReadAll());
 		}
 
-		// job 14
 		[Fact]
 		public void RemoteExecute_ReadsUntilClosed()
 		{
@@ -188,7 +186,6 @@ namespace Rebex.TerminalEmulation.Tests
 			Assert.False(sh.IsRunning);
 		}
 
-		// job 15
 		[Fact]
 		public void Checks_RejectBadArguments()
 		{

@@ -26,7 +26,6 @@ namespace Rebex.TerminalEmulation.Tests
 			return Rows(screen);
 		}
 
-		// job 16
 		[Fact]
 		public void Write_PutsTextOnScreen()
 		{
@@ -59,6 +58,10 @@ namespace Rebex.TerminalEmulation.Tests
 			Assert.Equal(new[] { "2", "3", "4" }, Written(null, "1\r\n2\r\n3\r\n4"));
 			// a pending wrap ends at CR, so CR LF after the last column gives no empty line
 			Assert.Equal(new[] { "0123456789", "B", "" }, Written(null, "0123456789\r\nB"));
+
+			// a tab moves to the next multiple of 8, or the last column, over the cells and without wrapping
+			Assert.Equal(new[] { "a       bc", "", "" }, Written(null, "a\tb\tc"));
+			Assert.Equal(new[] { "abcdefghXj", "", "" }, Written(null, "abcdefghij\r\tX"));
 
 			Assert.Equal(new[] { "ab", "  cd", "" }, Written(null, "ab\ncd"));
 			Assert.Equal(new[] { "ab", "cd", "" }, Written(o => o.ImplicitCarriageReturnInLinefeed = true, "ab\ncd"));
