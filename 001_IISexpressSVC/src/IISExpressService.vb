@@ -72,7 +72,8 @@ Public Class IISExpressService
         Dim expresspath As String
         Dim cmd As String
         expresspath = ConfigurationManager.AppSettings("expresspath")
-        expresspath = System.Environment.ExpandEnvironmentVariables("%ProgramFiles%\IIS Express\iisexpress.exe")
+        ' The expresspath application setting names the server; without it the default locations are used.
+        If String.IsNullOrEmpty(expresspath) Then expresspath = System.Environment.ExpandEnvironmentVariables("%ProgramFiles%\IIS Express\iisexpress.exe")
         If (Not File.Exists(expresspath)) Then
             expresspath = System.Environment.ExpandEnvironmentVariables("%ProgramFiles(x86)%\IIS Express\iisexpress.exe")
             If (Not File.Exists(expresspath)) Then

@@ -28,6 +28,10 @@ Public Class IISExpressServiceTests
     End Function
 
     ' The server that the service started: the one child process of mono-service, or 0.
+    Private Shared Function SettingsFile() As String
+        Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "IISexpressSVC.exe.config")
+    End Function
+
     Private Function ServerId() As Integer
         Dim pgrep = Process.Start(New ProcessStartInfo("pgrep", "-P " & service.Id) With {.UseShellExecute = False, .RedirectStandardOutput = True})
         Dim found = pgrep.StandardOutput.ReadToEnd().Trim()
@@ -68,6 +72,18 @@ Public Class IISExpressServiceTests
     End Sub
 
     <Fact>
+    Public Sub TheExpresspathSettingNamesTheServer()
+        Directory.CreateDirectory(Path.Combine(sites, "WebSite1"))
+        File.WriteAllText(Path.Combine(sites, "WebSite1", "page.txt"), sites)
+        File.WriteAllText(SettingsFile(), "<configuration><appSettings><add key=""expresspath"" value=""" &
+                          Path.Combine(StubFolder(), "IIS Express", "iisexpress.exe") & """ /></appSettings></configuration>")
+        StartService(sites)
+        Assert.Equal(sites, Fetch("http://localhost:8080/page.txt"))
+        Terminate(service.Id)
+        Assert.True(service.WaitForExit(10000))
+    End Sub
+
+    <Fact>
     Public Sub ServiceEndsWhenTheServerExits()
         Directory.CreateDirectory(Path.Combine(sites, "WebSite1"))
         StartService(StubFolder())
@@ -97,6 +113,7 @@ Public Class IISExpressServiceTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If service IsNot Nothing AndAlso Not service.HasExited Then service.Kill()
+        File.Delete(SettingsFile())
         Directory.Delete(sites, True)
     End Sub
 End Class
