@@ -565,7 +565,7 @@ namespace Rebex.TerminalEmulation
 						SendData(command + '\n');
 						if (_echo)
 						{
-							ReadLine();
+							Read(true, null);
 						}
 						return;
 					}

@@ -115,11 +115,10 @@ namespace Rebex.TerminalEmulation
 			IgnoreSubstituteCharacter = options._ignoreSubstituteCharacter;
 			PersistColorsOnSgr = options._persistColorsOnSgr;
 			ColorScheme = options._colorScheme;
-			// The scheme colour array and the key mapping table are shared by reference with the
-			// source. A later SetColorIndex or SetKeyMapping on either instance is seen by both,
-			// unless the source's field was still null at copy time.
-			_schemeColors = options._schemeColors;
-			_keyMapping = options._keyMapping;
+			// The scheme colour array and the key mapping table are copied, so a later SetColorIndex
+			// or SetKeyMapping on either instance is not seen by the other.
+			_schemeColors = options._schemeColors == null ? null : (Int32[])options._schemeColors.Clone();
+			_keyMapping = options._keyMapping == null ? null : (System.Collections.Hashtable)options._keyMapping.Clone();
 		}
 
 		#endregion

@@ -50,6 +50,13 @@ namespace Rebex.TerminalEmulation.Tests
 				sh.SendCommand("false");
 				Assert.Equal("", sh.ReadAll());
 				Assert.Equal(1, sh.GetExitCode());
+
+				// the answer to a question prompt is echoed too
+				sh.SendCommand("printf 'Name? ' ; read x ; echo got $x");
+				Assert.Equal("Name? ", sh.ReadAll("Name? "));
+				sh.SendCommand("bob");
+				Assert.Equal("got bob\n", sh.ReadAll());
+				Assert.Equal(0, sh.GetExitCode());
 			}
 			finally
 			{
