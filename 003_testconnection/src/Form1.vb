@@ -23,7 +23,7 @@ Public Class Form1
 	Private Sub Computer_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Computer.KeyDown
 		If e.KeyValue = 13 Then
 			'if we hit enter inside the textbox
-			scancomputer()
+			btntest_Click(sender, e)
 		End If
 	End Sub
 
