@@ -818,8 +818,9 @@ namespace Rebex.TerminalEmulation
 								if (_dos) break;
 								if (echoLength > 0) break;
 								// With echo on, "marker:$" is the echoed command text itself, not
-								// its output, so the search moves on to the next occurrence.
-								if (_received[found + _magic.Length] == '$')
+								// its output, so the search moves on to the next occurrence. A marker
+								// at the very end waits for the char after it.
+								if (found + _magic.Length == _received.Length || _received[found + _magic.Length] == '$')
 								{
 									found = -1;
 									continue;

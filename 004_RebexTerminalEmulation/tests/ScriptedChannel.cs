@@ -110,9 +110,11 @@ namespace Rebex.TerminalEmulation.Tests
 		{
 			if (_echo == null) return _inner.Receive(buffer, offset, count, out extended);
 			extended = false;
-			int n = _echo.Length;
+			// the echo comes in pieces, each ending at a ':'
+			int n = Array.IndexOf(_echo, (byte)':') + 1;
+			if (n == 0) n = _echo.Length;
 			Array.Copy(_echo, 0, buffer, offset, n);
-			_echo = null;
+			_echo = n == _echo.Length ? null : Encoding.UTF8.GetBytes(Encoding.UTF8.GetString(_echo, n, _echo.Length - n));
 			return n;
 		}
 
