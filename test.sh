@@ -16,4 +16,6 @@ export MONO_IOMAP=all
 dotnet build tools.sln
 bash 002_Devicetester/tests/services.sh start
 trap 'bash 002_Devicetester/tests/services.sh stop' EXIT
-xvfb-run -a dotnet test tools.sln --no-build
+# -noreset: the test hosts run side by side, and a reset when one of them leaves the display refuses
+# another that connects at that moment.
+xvfb-run -a -s "-screen 0 1280x1024x24 -noreset" dotnet test tools.sln --no-build
