@@ -27,11 +27,11 @@ Public Class IISExpressServiceTests
         Return Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/IISExpress/bin"))
     End Function
 
-    ' The server that the service started: the one child process of mono-service, or 0.
     Private Shared Function SettingsFile() As String
         Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "IISexpressSVC.exe.config")
     End Function
 
+    ' The server that the service started: the one child process of mono-service, or 0.
     Private Function ServerId() As Integer
         Dim pgrep = Process.Start(New ProcessStartInfo("pgrep", "-P " & service.Id) With {.UseShellExecute = False, .RedirectStandardOutput = True})
         Dim found = pgrep.StandardOutput.ReadToEnd().Trim()

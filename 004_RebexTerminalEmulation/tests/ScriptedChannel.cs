@@ -114,7 +114,9 @@ namespace Rebex.TerminalEmulation.Tests
 			int n = Array.IndexOf(_echo, (byte)':') + 1;
 			if (n == 0) n = _echo.Length;
 			Array.Copy(_echo, 0, buffer, offset, n);
-			_echo = n == _echo.Length ? null : Encoding.UTF8.GetBytes(Encoding.UTF8.GetString(_echo, n, _echo.Length - n));
+			byte[] rest = new byte[_echo.Length - n];
+			Array.Copy(_echo, n, rest, 0, rest.Length);
+			_echo = rest.Length == 0 ? null : rest;
 			return n;
 		}
 
