@@ -83,7 +83,7 @@ namespace Rebex.TerminalEmulation
 
 			Prompt = null;
 			_stripEscapeSequences = true;
-			_bufferedChar = (char)0xFFFF;
+			_bufferedChar = EndOfResponse;
 		}
 
 		public void Close()
@@ -139,7 +139,7 @@ namespace Rebex.TerminalEmulation
 			string str = Read(false, null);
 			if (str == null)
 			{
-				throw new TerminalException(TerminalExceptionStatus.OperationFailure, "Unsupported shell - echo command not supported.");
+				throw new TerminalException(TerminalExceptionStatus.OperationFailure, TerminalStrings.UnsupportedShellTypeEchoNotSupported);
 			}
 			else if (str.EndsWith("echo y"))
 			{
@@ -148,7 +148,7 @@ namespace Rebex.TerminalEmulation
 				str = Read(false, null);
 				if (str != "y")
 				{
-					throw new TerminalException(TerminalExceptionStatus.OperationFailure, "Unsupported shell - unexpected echo command output.");
+					throw new TerminalException(TerminalExceptionStatus.OperationFailure, TerminalStrings.UnsupportedShellTypeUnexpectedEchoResponse);
 				}
 			}
 
@@ -157,12 +157,11 @@ namespace Rebex.TerminalEmulation
 				_channel.TreatExtendedDataAsNormal = true;
 				SendCommand("echo $? ; echo " + magicTag + ":0");
 
-				bool extWaiting = false;
 				string[] addData = new string[] { "Illegal variable name.", "Variable syntax" };
 
 				// Stderr is merged here because csh reports "$?" errors there; those messages
 				// count as prompts so the read ends on them.
-				str = Read(extWaiting, addData);
+				str = Read(false, addData);
 
 				// cmd.exe echoes "$? ; echo " literally, which marks it as DOS-like; its prompt is
 				// then replaced by the marker.
@@ -177,7 +176,7 @@ namespace Rebex.TerminalEmulation
 					str = Read(false, null);
 					if (!str.StartsWith("0\n"))
 					{
-						throw new TerminalException(TerminalExceptionStatus.OperationFailure, "Unsupported shell - looks DOS-like but does not report exit code.");
+						throw new TerminalException(TerminalExceptionStatus.OperationFailure, TerminalStrings.UnsupportedShellTypeBadDos);
 					}
 					_append = " 2>&1";
 					return;
@@ -217,7 +216,7 @@ namespace Rebex.TerminalEmulation
 
 							if (str != "0\n")
 							{
-								throw new TerminalException(TerminalExceptionStatus.OperationFailure, "Unsupported shell - unable to determine exit code.");
+								throw new TerminalException(TerminalExceptionStatus.OperationFailure, TerminalStrings.UnsupportedShellTypeCannotDetermineExitCode);
 							}
 							break;
 						}
@@ -264,14 +263,14 @@ namespace Rebex.TerminalEmulation
 									}
 									else if (str != "0\n")
 									{
-										throw new TerminalException(TerminalExceptionStatus.OperationFailure, "Unsupported shell - unable read response.");
+										throw new TerminalException(TerminalExceptionStatus.OperationFailure, TerminalStrings.UnsupportedShellTypeUnableToReadResponse);
 									}
 									break;
 								}
 
 							default:
 								{
-									throw new TerminalException(TerminalExceptionStatus.OperationFailure, String.Format("Unsupported shell '{0}'.", str));
+									throw new TerminalException(TerminalExceptionStatus.OperationFailure, String.Format(TerminalStrings.UnsupportedShellTypeName, str));
 								}
 						}
 					}
@@ -432,7 +431,7 @@ namespace Rebex.TerminalEmulation
 				char ch = mask[i];
 				if (ch < ' ')
 				{
-					throw new ArgumentException(String.Format(CultureInfo.InvariantCulture, "Prompt contains invalid character 0x{0:X2} at position {1}.", (int)ch, i), "value");
+					throw new ArgumentException(String.Format(CultureInfo.InvariantCulture, TerminalStrings.ArgumentPromptContainsInvalidCharacter, (int)ch, i), "value");
 				}
 				else
 				{
@@ -462,7 +461,7 @@ namespace Rebex.TerminalEmulation
 				char ch = mask[i];
 				if (ch < ' ')
 				{
-					throw new ArgumentException(String.Format(CultureInfo.InvariantCulture, "Prompt contains invalid character 0x{0:X2} at position {1}.", (int)ch, i), "value");
+					throw new ArgumentException(String.Format(CultureInfo.InvariantCulture, TerminalStrings.ArgumentPromptContainsInvalidCharacter, (int)ch, i), "value");
 				}
 				else
 				{
@@ -517,7 +516,7 @@ namespace Rebex.TerminalEmulation
 				char c = command[i];
 				if ((c >= '\x7F' && c <= '\x9F') || c < ' ')
 				{
-					throw new ArgumentException(String.Format(CultureInfo.InvariantCulture, "Command contains invalid character 0x{0:X2} at position {1}.", (int)command[i], i), "command");
+					throw new ArgumentException(String.Format(CultureInfo.InvariantCulture, TerminalStrings.ArgumentCommandContainsInvalidCharacter, (int)command[i], i), "command");
 				}
 			}
 
@@ -526,7 +525,7 @@ namespace Rebex.TerminalEmulation
 			if (command.EndsWith("\\"))
 			{
 				int i = command.Length - 1;
-				throw new ArgumentException(String.Format(CultureInfo.InvariantCulture, "Command contains invalid character 0x{0:X2} at position {1}.", (int)command[i], i), "command");
+				throw new ArgumentException(String.Format(CultureInfo.InvariantCulture, TerminalStrings.ArgumentCommandContainsInvalidCharacter, (int)command[i], i), "command");
 			}
 
 			Lock();
@@ -540,7 +539,7 @@ namespace Rebex.TerminalEmulation
 					// if job still in background then fail
 					if (_promptPosition != 0)
 					{
-						throw new TerminalException(TerminalExceptionStatus.OperationFailure, "Cannot send command while running.");
+						throw new TerminalException(TerminalExceptionStatus.OperationFailure, TerminalStrings.CannotSendCommandWhileRunning);
 					}
 					// The previous prompt (marker plus code) is still at the head of the buffer
 					// and must be dropped before new output is read.
@@ -579,7 +578,7 @@ namespace Rebex.TerminalEmulation
 						{
 							if (_channel.Poll() >= 0)
 							{
-								throw new TerminalException(TerminalExceptionStatus.ProcessingError, "Unable to process command.");
+								throw new TerminalException(TerminalExceptionStatus.ProcessingError, TerminalStrings.UnableToProcessCommand);
 							}
 						}
 						else
@@ -601,7 +600,7 @@ namespace Rebex.TerminalEmulation
 					// if job still in background then fail
 					if (_promptPosition != 0)
 					{
-						throw new TerminalException(TerminalExceptionStatus.OperationFailure, "Cannot send command while running.");
+						throw new TerminalException(TerminalExceptionStatus.OperationFailure, TerminalStrings.CannotSendCommandWhileRunning);
 					}
 					_received.Remove(0, _promptLength);
 					_promptPosition = -2; // detecting prompt now
@@ -627,7 +626,7 @@ namespace Rebex.TerminalEmulation
 					}
 					else if (str != null || _connected)
 					{
-						throw new TerminalException(TerminalExceptionStatus.OperationFailure, "Unable to process command.");
+						throw new TerminalException(TerminalExceptionStatus.OperationFailure, TerminalStrings.UnableToProcessCommand);
 					}
 					else if (command.ToLower() == "exit")
 					{
@@ -635,7 +634,7 @@ namespace Rebex.TerminalEmulation
 					}
 					else
 					{
-						throw new TerminalException(TerminalExceptionStatus.ReceivingError, "Connection closed.");
+						throw new TerminalException(TerminalExceptionStatus.ReceivingError, TerminalStrings.ConnectionClosed);
 					}
 				}
 				_promptPosition = -2;
@@ -961,7 +960,7 @@ namespace Rebex.TerminalEmulation
 		{
 			if ((_promptPosition >= 0) && (_promptPosition < n))
 			{
-				if (_promptReal) throw new TerminalException(TerminalExceptionStatus.ProcessingError, "Unable to process response.");
+				if (_promptReal) throw new TerminalException(TerminalExceptionStatus.ProcessingError, TerminalStrings.UnableToProcessResponse);
 				_promptPosition = -2;
 			}
 			string str = _received.ToString(0, n);
@@ -974,7 +973,7 @@ namespace Rebex.TerminalEmulation
 		{
 			if (this._promptPosition != 0)
 			{
-				throw new TerminalException(TerminalExceptionStatus.ProcessingError, "Unable to process response.");
+				throw new TerminalException(TerminalExceptionStatus.ProcessingError, TerminalStrings.UnableToProcessResponse);
 			}
 			_received.Remove(0, _promptLength);
 			_promptPosition = -2;
@@ -1022,9 +1021,9 @@ namespace Rebex.TerminalEmulation
 				{
 					int c = -2;
 
-					// _bufferedChar holds either nothing (0xFFFF), a pending CR, or a char read
+					// _bufferedChar holds either nothing (EndOfResponse), a pending CR, or a char read
 					// after a lone CR. Only in the last case is it returned without receiving.
-					if (_bufferedChar == (char)0xFFFF || _bufferedChar == '\r')
+					if (_bufferedChar == EndOfResponse || _bufferedChar == '\r')
 					{
 						int i = Receive();
 
@@ -1069,14 +1068,14 @@ namespace Rebex.TerminalEmulation
 								{
 									case '\n':
 										{
-											_bufferedChar = (char)0xFFFF;
+											_bufferedChar = EndOfResponse;
 											break;
 										}
 
 									// End reached right after a CR: the CR is returned as LF.
 									case -1:
 										{
-											_bufferedChar = (char)0xFFFF;
+											_bufferedChar = EndOfResponse;
 											c = '\n';
 											break;
 										}
@@ -1096,7 +1095,7 @@ namespace Rebex.TerminalEmulation
 						{
 							if ((this._timeout >= 0) && ((Environment.TickCount - this._lastReceived) > this._timeout))
 							{
-								throw new TerminalException(TerminalExceptionStatus.Timeout, "Response reading timed out.");
+								throw new TerminalException(TerminalExceptionStatus.Timeout, TerminalStrings.ResponseTimeout);
 							}
 						}
 						Thread.Sleep(0);
@@ -1104,7 +1103,7 @@ namespace Rebex.TerminalEmulation
 					else
 					{
 						c = _bufferedChar;
-						_bufferedChar = (char)0xFFFF;
+						_bufferedChar = EndOfResponse;
 						return (char)c;
 					}
 				}
@@ -1129,7 +1128,7 @@ namespace Rebex.TerminalEmulation
 		{
 			if (_mode == ShellMode.Terminal)
 			{
-				if (_prompt == null) throw new InvalidOperationException("Cannot perform operation, please specify the Prompt property first.");
+				if (_prompt == null) throw new InvalidOperationException(TerminalStrings.SpecifyPrompt);
 			}
 			if (locking) Lock();
 			try
@@ -1196,7 +1195,7 @@ namespace Rebex.TerminalEmulation
 					{
 						if ((_timeout >= 0) && ((Environment.TickCount - _lastReceived) > _timeout))
 						{
-							throw new TerminalException(TerminalExceptionStatus.Timeout, "Response reading timed out.");
+							throw new TerminalException(TerminalExceptionStatus.Timeout, TerminalStrings.ResponseTimeout);
 						}
 						Thread.Sleep(0);
 					}
@@ -1308,7 +1307,7 @@ namespace Rebex.TerminalEmulation
 			{
 				// Not a wait lock: a second concurrent operation throws at once instead of
 				// blocking.
-				if (_locked) throw new TerminalException(TerminalExceptionStatus.OperationFailure, "Another operation is pending.");
+				if (_locked) throw new TerminalException(TerminalExceptionStatus.OperationFailure, TerminalStrings.AnotherOperationPending);
 				_locked = true;
 			}
 		}

@@ -211,7 +211,7 @@ namespace Rebex.TerminalEmulation
 				// UTF-8 is matched by WebName, so any UTF-8 Encoding instance is accepted whatever
 				// its BOM or error settings.
 				if (!EncodingUtil.IsEncodingSingleByte(value) && value.WebName != Encoding.UTF8.WebName)
-					throw new ArgumentException("Unsupported ecoding.", "value");
+					throw new ArgumentException(TerminalStrings.UnsupportedEncoding, "value");
 
 				_encoding = value;
 			}
