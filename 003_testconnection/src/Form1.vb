@@ -21,7 +21,7 @@ Public Class Form1
 	End Sub
 
 	Private Sub Computer_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Computer.KeyDown
-		If e.KeyValue = 13 Then
+		If e.KeyValue = Keys.Enter Then
 			'if we hit enter inside the textbox
 			btntest_Click(sender, e)
 		End If
